@@ -82,7 +82,7 @@ Public Class PCKassaScaleService
                     .DataBits = CInt(appSettings.DataBits)
                     .StopBits = System.IO.Ports.StopBits.Two
                     .ReadTimeout = CInt(appSettings.ReadTimeOut)
-                    .ReceivedBytesThreshold = CInt(appSettings.ReceivedBytesThreshold)
+                    If Type.GetType("Mono.Runtime") Is Nothing Then .ReceivedBytesThreshold = CInt(appSettings.ReceivedBytesThreshold)
                     .DtrEnable = True
                     .RtsEnable = True
                     .Encoding = System.Text.Encoding.ASCII
@@ -97,7 +97,7 @@ Public Class PCKassaScaleService
                     .DataBits = CInt(appSettings.DataBits)
                     .StopBits = CType(appSettings.StopBits, System.IO.Ports.StopBits)
                     .ReadTimeout = CInt(appSettings.ReadTimeOut)
-                    .ReceivedBytesThreshold = CInt(appSettings.ReceivedBytesThreshold)
+                    If Type.GetType("Mono.Runtime") Is Nothing Then .ReceivedBytesThreshold = CInt(appSettings.ReceivedBytesThreshold)
                     .Open()
                 End With
             End If
