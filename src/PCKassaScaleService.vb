@@ -216,7 +216,7 @@ Public Class PCKassaScaleService
                             ElseIf String.Compare(messageArray(0), "2") = 0 Then
                                 LogInfoIfLoggingEnabled(((("TARE protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
                                 str = TareStatmos()
-                            ElseIf String.Compare(messageArray(1), "3") = 0 Then
+                            ElseIf String.Compare(messageArray(0), "3") = 0 Then
                                 str = ClearTareStatmos()
                             Else
                                 LogInfoIfLoggingEnabled((("Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
@@ -318,7 +318,7 @@ Public Class PCKassaScaleService
             ElseIf String.Compare(messageArray(0), "2") = 0 Then
                 LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
                 str = TareStatmos()
-            ElseIf String.Compare(messageArray(1), "3") = 0 Then
+            ElseIf String.Compare(messageArray(0), "3") = 0 Then
                 str = ClearTareStatmos()
             Else
                 LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
@@ -945,7 +945,7 @@ Public Class PCKassaScaleService
     End Function
 
 
-    Private Function Encrypt(ByVal Src As String, ByVal Key As String) As String
+    Friend Function Encrypt(ByVal Src As String, ByVal Key As String) As String
 
 
         Dim SrcPos As Integer
@@ -989,7 +989,7 @@ Public Class PCKassaScaleService
     End Function
 
 
-    Private Function Decrypt(ByVal Src As String, ByVal Key As String) As String
+    Friend Function Decrypt(ByVal Src As String, ByVal Key As String) As String
 
         Dim KeyLen As Integer
         Dim SrcPos As Integer
