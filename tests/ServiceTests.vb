@@ -75,7 +75,7 @@ Public Class ServiceTests
     <InlineData("Datalogic", "10,52", "00")>
     Sub WeighsAndPricesOnceTheWeightSettles(ByVal protocol As String, ByVal price As String, ByVal stable As String)
         Using service As New ServiceRun(protocol, "0.600", "0.500")
-            Assert.Equal("0,500;" & stable & ";5,26", service.AskDecoded("1;" & price).TrimEnd("0"c))
+            Assert.Equal("0,500;" & stable & ";5,260", service.AskDecoded("1;" & price))
         End Using
     End Sub
 
