@@ -7,13 +7,12 @@ Friend Class ServiceRun
 
     Friend Shared ReadOnly Root As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
     Friend Shared ReadOnly Service As New PCKassaScaleService()
-    Friend ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "scaletest-" & Guid.NewGuid().ToString("N"))
+    Friend ReadOnly Folder As String = NewFolder()
 
     ''' <summary>
     ''' arguments: Setting=Value and the weights the scale reads, as stubs/start.sh takes them.
     ''' </summary>
     Sub New(ByVal protocol As String, ParamArray arguments() As String)
-        IO.Directory.CreateDirectory(Folder)
         IO.File.WriteAllText(IO.Path.Combine(Folder, "chaplin.ini"), IO.File.ReadAllText(IO.Path.Combine(Root, "stubs/chaplin.ini")).Replace("Protokoll=Digi", "Protokoll=" & protocol))
         Dim start As Process = Run("bash", {IO.Path.Combine(Root, "stubs/start.sh"), Folder}.Concat(arguments).ToArray())
         If start.ExitCode <> 0 Then [Stop]()
@@ -32,9 +31,23 @@ Friend Class ServiceRun
     End Function
 
     Function Log() As String
-        Dim logs As String = IO.Path.Combine(Folder, "plugins/scaleservice/logg")
+        Return LogIn(Folder)
+    End Function
+
+    ''' <summary>
+    ''' All that the service logged with PCKassaPath at folder.
+    ''' </summary>
+    Shared Function LogIn(ByVal folder As String) As String
+        Dim logs As String = IO.Path.Combine(folder, "plugins/scaleservice/logg")
         If Not IO.Directory.Exists(logs) Then Return ""
         Return String.Concat(IO.Directory.GetFiles(logs).Select(Function(f) IO.File.ReadAllText(f)))
+    End Function
+
+    ''' <summary>
+    ''' A new, empty till folder.
+    ''' </summary>
+    Shared Function NewFolder() As String
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "scaletest-" & Guid.NewGuid().ToString("N"))).FullName
     End Function
 
     ''' <summary>

@@ -31,7 +31,7 @@ Public Class ServiceTests
 
     <Fact>
     Sub StartWithoutChaplinIniFailsAndLogsOnlyTheErrorWhileLoggingIsOff()
-        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "scaletest-" & Guid.NewGuid().ToString("N"))
+        Dim folder As String = ServiceRun.NewFolder()
         Dim logs As String = IO.Path.Combine(folder, "plugins/scaleservice/logg")
         IO.Directory.CreateDirectory(logs)
         Dim oldLog As String = IO.Path.Combine(logs, "scaleerror_2026-01-01 10.txt")
@@ -52,14 +52,13 @@ Public Class ServiceTests
 
     <Fact>
     Sub StartWithUnknownParityAndAPortThatCannotOpenFails()
-        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "scaletest-" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(folder)
+        Dim folder As String = ServiceRun.NewFolder()
         IO.File.WriteAllText(IO.Path.Combine(folder, "chaplin.ini"), "[DIGIVAG]" & vbCrLf & "Port=9" & vbCrLf & "Paritet=Space" & vbCrLf & "Hastighet=9600" & vbCrLf & "Databitar=8" & vbCrLf & "Stoppbitar=1" & vbCrLf & "Protokoll=CAS")
         Global.PCKassaScale.My.MySettings.Default("PCKassaPath") = folder
         Dim service As New HostedService()
         Try
             Assert.Equal("Not Connected to Scale!", Assert.ThrowsAny(Of Exception)(Sub() service.Start()).Message)
-            Dim log As String = String.Concat(IO.Directory.GetFiles(IO.Path.Combine(folder, "plugins/scaleservice/logg")).Select(Function(f) IO.File.ReadAllText(f)))
+            Dim log As String = ServiceRun.LogIn(folder)
             Assert.Contains("Error Unvalid value 'Space' for 'Paritet' in chaplin.ini", log)
             Assert.Contains("APPSETTINGS: Port: 9,Baudrate: 9600", log)
         Finally
