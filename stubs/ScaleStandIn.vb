@@ -18,7 +18,8 @@ Public Module ScaleStandIn
         Dim b As Integer = input.ReadByte()
         While b >= 0
             If b = AscW(CR) Or b = AscW(ETX) Then
-                Select Case request.Trim(STX)
+                Dim command As String = request.Trim(STX)
+                Select Case command
                     Case "W"
                         gross = weights(Math.Min(weighed, weights.Length - 1))
                         weighed += 1
@@ -32,7 +33,7 @@ Public Module ScaleStandIn
                     Case "TZ"
                         tare = 0
                 End Select
-                Console.Error.WriteLine("scale {0}: {1}", protocol, request.Trim(STX))
+                Console.Error.WriteLine("scale {0}: {1}", protocol, command)
                 request = ""
             Else
                 request &= ChrW(b)

@@ -18,10 +18,11 @@ for setting in "${settings[@]}"; do
 done
 if [ -f "$dir/chaplin.ini" ]; then
   key() { sed -n "/^\[DIGIVAG\]/,/^\[/s/^$1=\([^\r]*\).*/\1/p" "$dir/chaplin.ini"; }
-  rm -f "$dir/COM$(key Port)"
-  socat pty,raw,echo=0,link="$dir/COM$(key Port)" EXEC:"mono $stubs/StandIns.exe $(key Protokoll) ${weights[*]:-1.234}" >/dev/null 2>"$dir/scale.log" &
+  com="$dir/COM$(key Port)"
+  rm -f "$com"
+  socat pty,raw,echo=0,link="$com" EXEC:"mono $stubs/StandIns.exe $(key Protokoll) ${weights[*]:-1.234}" >/dev/null 2>"$dir/scale.log" &
   echo $! >"$dir/scale.pid"
-  for _ in $(seq 50); do [ -e "$dir/COM$(key Port)" ] && break; sleep 0.1; done
+  for _ in $(seq 50); do [ -e "$com" ] && break; sleep 0.1; done
 fi
 LD_PRELOAD="$stubs/ptyhelper.so" MONO_IOMAP=all mono-service -d:"$dir" -l:"$dir/service.lock" "$dir/PCKassaScale.exe"
 # until the service listens on 127.0.0.1:13000 (0100007F:32C8 in LISTEN state), 10 seconds at most
