@@ -449,9 +449,10 @@ Public Class PCKassaScaleService
         Dim pricedec As Decimal
         Dim weightIsZero As Boolean = False
         Dim checkForZero As String = ""
+        Dim sw = Stopwatch.StartNew()
         Try
             i = 0
-            While i < 1
+            While i < 1 And sw.ElapsedMilliseconds <= CLng(My.Settings.ScaleTimeout) * 1000
                 Try
                     cReturnData = ""
                     isFinished = False
@@ -592,9 +593,10 @@ Public Class PCKassaScaleService
         Dim weightIsZero As Boolean = False
         Dim checkForZero As String = ""
         Dim numberOfAttempts As Integer = 0
+        Dim sw = Stopwatch.StartNew()
         Try
             i = 0
-            While i < 1
+            While i < 1 And sw.ElapsedMilliseconds <= CLng(My.Settings.ScaleTimeout) * 1000
                 cReturnData = ""
                 isFinished = False
                 COMPort.Write(New Byte() {87}, 0, 1)
@@ -735,8 +737,9 @@ Public Class PCKassaScaleService
         Dim stable As String = ""
         Dim tempWeight As String = ""
         Dim totalPrice, pricedec, weightdec As Decimal
+        Dim sw = Stopwatch.StartNew()
         Try
-            While i < 2
+            While i < 2 And sw.ElapsedMilliseconds <= CLng(My.Settings.ScaleTimeout) * 1000
                 cReturnData = ""
                 isFinished = False
                 COMPort.Write(New Byte() {87}, 0, 1)

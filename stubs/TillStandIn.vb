@@ -17,10 +17,10 @@ Public Module TillStandIn
 
     ''' <summary>
     ''' Sends message as it is and returns the answer line as it came, or Nothing where the service closed
-    ''' the connection without one.
+    ''' the connection without one; waits 30 seconds at most.
     ''' </summary>
     Function Ask(ByVal message As String) As String
-        Using client As New Net.Sockets.TcpClient("127.0.0.1", 13000)
+        Using client As New Net.Sockets.TcpClient("127.0.0.1", 13000) With {.ReceiveTimeout = 30000}
             Dim stream As Net.Sockets.NetworkStream = client.GetStream()
             Dim bytes() As Byte = System.Text.Encoding.Default.GetBytes(message)
             stream.Write(bytes, 0, bytes.Length)

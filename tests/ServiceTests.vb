@@ -73,8 +73,15 @@ Public Class ServiceTests
     <InlineData("CAS", "10.52", "00")>
     <InlineData("Datalogic", "10,52", "00")>
     Sub WeighsAndPricesOnceTheWeightSettles(ByVal protocol As String, ByVal price As String, ByVal stable As String)
-        Using service As New ServiceRun(protocol, "0.600", "0.500")
+        Using service As New ServiceRun(protocol, "ScaleTimeout=1", "0.600", "0.500")
             Assert.Equal("0,500;" & stable & ";5,260", service.AskDecoded("1;" & price))
+            Dim scale As String = IO.File.ReadAllText(IO.Path.Combine(service.Folder, "scale.pid")).Trim()
+            ServiceRun.Run("kill", "-STOP", scale) ' the scale stops answering: no weight, once ScaleTimeout is over
+            Try
+                Assert.Equal(";;0", service.AskDecoded("1;" & price))
+            Finally
+                ServiceRun.Run("kill", "-CONT", scale)
+            End Try
         End Using
     End Sub
 
