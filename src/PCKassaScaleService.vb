@@ -511,6 +511,7 @@ Public Class PCKassaScaleService
                         checkForZero = checkForZero.Replace(",", "")
                         checkForZero = checkForZero.Replace("0", "")
                         checkForZero = checkForZero.Replace(" ", "")
+                        weightIsZero = False
                         If checkForZero = "" Then
                             weightIsZero = 1
                             stable = "000"
@@ -645,6 +646,7 @@ Public Class PCKassaScaleService
                     checkForZero = checkForZero.Replace(",", "")
                     checkForZero = checkForZero.Replace("0", "")
                     checkForZero = checkForZero.Replace(" ", "")
+                    weightIsZero = False
                     If checkForZero = "" Then
                         weightIsZero = 1
                         stable = "000"
