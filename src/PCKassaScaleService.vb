@@ -712,6 +712,7 @@ Public Class PCKassaScaleService
             COMPort.Write(New Byte() {13}, 0, 1)
         Catch ex As Exception
             LogInfo("TareStatmos: Error: " + ex.Message, "TareStatmos")
+            Return ""
         End Try
 
         Return Encrypt("Tarerad", "PCKASSAN")
@@ -723,6 +724,7 @@ Public Class PCKassaScaleService
             COMPort.Write(New Byte() {13}, 0, 1)
         Catch ex As Exception
             LogInfo("ClearTareStatmos: Error: " + ex.Message, "ClearTareStatmos")
+            Return ""
         End Try
 
         Return Encrypt("Tarerad", "PCKASSAN")
