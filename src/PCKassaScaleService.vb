@@ -374,7 +374,7 @@ Public Class PCKassaScaleService
         Dim myWriter As IO.StreamWriter
         Dim myFile As IO.FileStream
         Dim dagensDatum As String = DateTime.Now.ToString("yyyy-MM-dd HH", System.Globalization.CultureInfo.InvariantCulture)
-        Dim welcomeMessage As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
+        Dim timeStamp As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture)
         Dim errorMessage As String = ""
         Dim path As String = ""
         If Not IO.Directory.Exists(My.Settings.PCKassaPath.TrimEnd("\"c) & "\plugins\scaleservice\logg") Then
@@ -399,9 +399,9 @@ Public Class PCKassaScaleService
             activeFunction = func
         End If
         If errorMessage.Length > 0 Then
-            myWriter.WriteLine(welcomeMessage & ": " & errorMessage)
+            myWriter.WriteLine(timeStamp & ": " & errorMessage)
         End If
-        myWriter.WriteLine(welcomeMessage & ": " & msg)
+        myWriter.WriteLine(timeStamp & ": " & msg)
         myWriter.Close()
         myFile.Close()
     End Sub
@@ -437,8 +437,8 @@ Public Class PCKassaScaleService
         Dim LogTag = "ReadDigi"
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
-        Dim isStared As Boolean = False
-        Dim bytecounter As Integer
+        Dim isStarted As Boolean = False
+        Dim receivedByte As Integer
         Dim totalPrice As Decimal
         Dim weight As String = ""
         Dim weightdec As Decimal
@@ -456,20 +456,20 @@ Public Class PCKassaScaleService
                 Try
                     cReturnData = ""
                     isFinished = False
-                    isStared = False
+                    isStarted = False
                     COMPort.DiscardInBuffer()
                     COMPort.Write(New Byte() {2}, 0, 1)
                     COMPort.Write(New Byte() {87}, 0, 1)
                     COMPort.Write(New Byte() {3}, 0, 1)
                     Do
-                        bytecounter = COMPort.ReadByte()
-                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {bytecounter})
-                        If Not isFinished And bytecounter = 2 Then
-                            isStared = 1
-                        ElseIf isStared And bytecounter = 3 Then
+                        receivedByte = COMPort.ReadByte()
+                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
+                        If Not isFinished And receivedByte = 2 Then
+                            isStarted = 1
+                        ElseIf isStarted And receivedByte = 3 Then
                             isFinished = 1
                         End If
-                    Loop While Not isFinished Or Not isStared
+                    Loop While Not isFinished Or Not isStarted
                     If tempWeight = "" Then
                         LogInfoIfLoggingEnabled("First read of weight", LogTag)
                     Else
@@ -584,7 +584,7 @@ Public Class PCKassaScaleService
         Dim logTag = "ReadStatmos"
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
-        Dim bytecounter As String
+        Dim receivedByte As String
         Dim messageArray(5) As String
         Dim weight As String = ""
         Dim i As Integer
@@ -604,9 +604,9 @@ Public Class PCKassaScaleService
                 COMPort.Write(New Byte() {13}, 0, 1)
                 Try
                     Do
-                        bytecounter = COMPort.ReadByte()
-                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {bytecounter})
-                        If bytecounter = 13 Then
+                        receivedByte = COMPort.ReadByte()
+                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
+                        If receivedByte = 13 Then
                             isFinished = 1
                         End If
                     Loop While Not isFinished
@@ -734,7 +734,7 @@ Public Class PCKassaScaleService
     Private Function ReadCas(ByVal price As String) As String
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
-        Dim bytecounter As Integer
+        Dim receivedByte As Integer
         Dim messageArray(5) As String
         Dim weight As String = ""
         Dim i As Integer = 0
@@ -750,9 +750,9 @@ Public Class PCKassaScaleService
                 COMPort.Write(New Byte() {13}, 0, 1)
                 Try
                     Do
-                        bytecounter = COMPort.ReadByte()
-                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {bytecounter})
-                        If bytecounter = 3 Then
+                        receivedByte = COMPort.ReadByte()
+                        cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
+                        If receivedByte = 3 Then
                             isFinished = 1
                         End If
                     Loop While Not isFinished
@@ -828,7 +828,7 @@ Public Class PCKassaScaleService
     Private Function ReadDatalogic(ByVal price As String) As String
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
-        Dim bytecounter As Integer
+        Dim receivedByte As Integer
         Dim weight As String = ""
         Dim i As Integer = 0
         Dim stable As String = ""
@@ -854,14 +854,14 @@ Public Class PCKassaScaleService
 
                 Try
                     Do
-                        bytecounter = COMPort.ReadByte()
-                        If bytecounter = 2 Or bytecounter = 13 Then
+                        receivedByte = COMPort.ReadByte()
+                        If receivedByte = 2 Or receivedByte = 13 Then
                             readData = ""
-                            If bytecounter = 13 Then
+                            If receivedByte = 13 Then
                                 isFinished = 1
                             End If
                         Else
-                            readData = Chr(Integer.Parse(bytecounter))
+                            readData = Chr(Integer.Parse(receivedByte))
                         End If
                         If My.Settings.LogginEnabled Then
                             LogInfo("ReadDatalogic: ReadyByte: " & readData, "ReadDatalogic")
