@@ -168,7 +168,6 @@ Public Class PCKassaScaleService
                 client = server.AcceptTcpClient
                 Dim stream As Net.Sockets.NetworkStream = client.GetStream()
                 LogInfoIfLoggingEnabled("Got stream from PCKassa", LogTag)
-                Dim mBT As Integer = -1
                 If stream.CanRead Then
 
                     Dim myReadBuffer(1024) As Byte
@@ -180,10 +179,10 @@ Public Class PCKassaScaleService
                     Do
                         numberOfBytesRead = stream.Read(myReadBuffer, 0, myReadBuffer.Length)
                         totalBytesRead += numberOfBytesRead
-                        myCompleteMessage.AppendFormat("{0}", System.Text.Encoding.Default.GetString( _
+                        myCompleteMessage.Append(System.Text.Encoding.Default.GetString( _
                         myReadBuffer, 0, numberOfBytesRead))
                     Loop While stream.DataAvailable
-                    LogInfoIfLoggingEnabled((String.Format("Number bytes read: {0}", totalBytesRead)), LogTag)
+                    LogInfoIfLoggingEnabled(String.Format("Number bytes read: {0}", totalBytesRead), LogTag)
                     LogInfoIfLoggingEnabled("You received the following message : " & myCompleteMessage.ToString(), LogTag)
 
                     If totalBytesRead > 0 And Not myCompleteMessage.ToString().Trim.Length = 0 Then
@@ -198,65 +197,65 @@ Public Class PCKassaScaleService
                         If appSettings.protocol.StartsWith("Digi") Then
                             LogInfoIfLoggingEnabled("Protocol starts with Digi so Digi - Nixdorf scale", LogTag)
                             If String.Compare(messageArray(0), "1") = 0 Then
-                                LogInfoIfLoggingEnabled(((("READ protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("READ protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 Dim price As String = messageArray(1).Replace(".", ",")
                                 str = ReadDigi(CDec(price))
                             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                                LogInfoIfLoggingEnabled(((("TARE protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("TARE protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 str = TareDigi()
                             Else
-                                LogInfoIfLoggingEnabled((("Unknown protokoll " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("Unknown protokoll " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), LogTag)
                             End If
                         ElseIf appSettings.protocol.StartsWith("Stathmos") Then
                             LogInfoIfLoggingEnabled("Protocol starts with Stathmos so Stathmos - Prot 13", LogTag)
                             If String.Compare(messageArray(0), "1") = 0 Then
-                                LogInfoIfLoggingEnabled(((("READ protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("READ protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 Dim price As String = messageArray(1).Replace(".", ",")
-                                str = ReadStatmos(CStr(CDec(price)))
+                                str = ReadStatmos(CDec(price))
                             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                                LogInfoIfLoggingEnabled(((("TARE protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("TARE protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 str = TareStatmos()
                             ElseIf String.Compare(messageArray(0), "3") = 0 Then
                                 str = ClearTareStatmos()
                             Else
-                                LogInfoIfLoggingEnabled((("Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), LogTag)
                             End If
                         ElseIf appSettings.protocol.StartsWith("CAS") Then
                             LogInfoIfLoggingEnabled("Protocol starts with CAS so CAS NCI General", LogTag)
                             If String.Compare(messageArray(0), "1") = 0 Then
-                                LogInfoIfLoggingEnabled(((("READ protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("READ protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 Dim price As String = messageArray(1).Replace(".", ",")
-                                str = ReadCas(CStr(CDec(price)))
+                                str = ReadCas(CDec(price))
                             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                                LogInfoIfLoggingEnabled(((("TARE protokoll " & appSettings.protocol) + ", command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("TARE protokoll " & appSettings.protocol + ", command " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 str = "Tarerad"
                             Else
-                                LogInfoIfLoggingEnabled((("Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), LogTag)
                             End If
                         ElseIf appSettings.protocol.StartsWith("Datalogic") Then
                             LogInfoIfLoggingEnabled("GetData - Datalogic", LogTag)
                             If String.Compare(messageArray(0), "1") = 0 Then
-                                LogInfoIfLoggingEnabled(((("GetData: READ protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("GetData: READ protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 Dim price As String = messageArray(1).Replace(".", ",")
                                 str = ReadDatalogic(CDec(price))
                             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                                LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("GetData: TARE protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), LogTag)
                                 str = "Tarerad"
                             Else
-                                LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), LogTag)
+                                LogInfoIfLoggingEnabled("GetData: Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), LogTag)
                             End If
                         End If
                         LogInfoIfLoggingEnabled(String.Format("Sends following back: {0} to client", str), LogTag)
                         str2 = System.Text.Encoding.Default.GetBytes(str & ControlChars.Lf)
                         stream.Write(str2, 0, str2.Length)
                         stream.Flush()
-                        LogInfoIfLoggingEnabled(("Sends back: It worked - " & myCompleteMessage.ToString()), LogTag)
+                        LogInfoIfLoggingEnabled("Sends back: It worked - " & myCompleteMessage.ToString(), LogTag)
                     Else
                         Dim whatHappened As String = "GetData: No bytes read - empty stream."
                         If totalBytesRead > 0 Then
                             whatHappened = "GetData: Stream consists of white space only."
                         End If
-                        LogInfoIfLoggingEnabled(String.Format("{0}", whatHappened), LogTag)
+                        LogInfoIfLoggingEnabled(whatHappened, LogTag)
                     End If
 
                 Else
@@ -300,52 +299,52 @@ Public Class PCKassaScaleService
         If appSettings.protocol.StartsWith("Digi") Then
             LogInfoIfLoggingEnabled("GetData - Digi", "GetDataTest")
             If String.Compare(messageArray(0), "1") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: READ protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: READ protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 Dim price As String = messageArray(1).Replace(".", ",")
                 str = ReadDigi(CDec(price))
             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: TARE protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 str = TareDigi()
             Else
-                LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
             End If
         ElseIf appSettings.protocol.StartsWith("Stathmos") Then
             LogInfoIfLoggingEnabled("GetData - Stathmos", "GetDataTest")
             If String.Compare(messageArray(0), "1") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: READ protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: READ protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 Dim price As String = messageArray(1).Replace(".", ",")
                 str = ReadStatmos(CDec(price))
             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: TARE protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 str = TareStatmos()
             ElseIf String.Compare(messageArray(0), "3") = 0 Then
                 str = ClearTareStatmos()
             Else
-                LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
             End If
         ElseIf appSettings.protocol.StartsWith("CAS") Then
             LogInfoIfLoggingEnabled("GetData - CAS", "GetDataTest")
             If String.Compare(messageArray(0), "1") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: READ protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: READ protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 Dim price As String = messageArray(1).Replace(".", ",")
-                str = ReadCas(CStr(CDec(price)))
+                str = ReadCas(CDec(price))
             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: TARE protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 str = "Tarerad"
             Else
-                LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
             End If
         ElseIf appSettings.protocol.StartsWith("Datalogic") Then
             LogInfoIfLoggingEnabled("GetData - Datalogic", "GetDataTest")
             If String.Compare(messageArray(0), "1") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: READ protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: READ protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 Dim price As String = messageArray(1).Replace(".", ",")
                 str = ReadDatalogic(CDec(price))
             ElseIf String.Compare(messageArray(0), "2") = 0 Then
-                LogInfoIfLoggingEnabled(((("GetData: TARE protokoll " & appSettings.protocol) + ", kommandon ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: TARE protokoll " & appSettings.protocol + ", kommandon " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
                 str = "Tarerad"
             Else
-                LogInfoIfLoggingEnabled((("GetData: Unknown " & appSettings.protocol) + CStr(" command ") & messageArray(0) + "-" + messageArray(1)), "GetDataTest")
+                LogInfoIfLoggingEnabled("GetData: Unknown " & appSettings.protocol + " command " & messageArray(0) + "-" + messageArray(1), "GetDataTest")
             End If
         End If
     End Sub
@@ -465,9 +464,9 @@ Public Class PCKassaScaleService
                         receivedByte = COMPort.ReadByte()
                         cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
                         If Not isFinished And receivedByte = 2 Then
-                            isStarted = 1
+                            isStarted = True
                         ElseIf isStarted And receivedByte = 3 Then
-                            isFinished = 1
+                            isFinished = True
                         End If
                     Loop While Not isFinished Or Not isStarted
                     If tempWeight = "" Then
@@ -513,7 +512,7 @@ Public Class PCKassaScaleService
                         checkForZero = checkForZero.Replace(" ", "")
                         weightIsZero = False
                         If checkForZero = "" Then
-                            weightIsZero = 1
+                            weightIsZero = True
                             stable = "000"
                             LogInfoIfLoggingEnabled("Weight is zero", LogTag)
                         End If
@@ -584,8 +583,7 @@ Public Class PCKassaScaleService
         Dim logTag = "ReadStatmos"
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
-        Dim receivedByte As String
-        Dim messageArray(5) As String
+        Dim receivedByte As Integer
         Dim weight As String = ""
         Dim i As Integer
         Dim stable As String = ""
@@ -607,7 +605,7 @@ Public Class PCKassaScaleService
                         receivedByte = COMPort.ReadByte()
                         cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
                         If receivedByte = 13 Then
-                            isFinished = 1
+                            isFinished = True
                         End If
                     Loop While Not isFinished
                 Catch e As Exception
@@ -648,7 +646,7 @@ Public Class PCKassaScaleService
                     checkForZero = checkForZero.Replace(" ", "")
                     weightIsZero = False
                     If checkForZero = "" Then
-                        weightIsZero = 1
+                        weightIsZero = True
                         stable = "000"
                         LogInfoIfLoggingEnabled("Weight is zero, stable is set to 000", logTag)
                     End If
@@ -735,7 +733,6 @@ Public Class PCKassaScaleService
         Dim cReturnData As String = ""
         Dim isFinished As Boolean = False
         Dim receivedByte As Integer
-        Dim messageArray(5) As String
         Dim weight As String = ""
         Dim i As Integer = 0
         Dim stable As String = ""
@@ -753,7 +750,7 @@ Public Class PCKassaScaleService
                         receivedByte = COMPort.ReadByte()
                         cReturnData += System.Text.Encoding.ASCII.GetString(New Byte() {receivedByte})
                         If receivedByte = 3 Then
-                            isFinished = 1
+                            isFinished = True
                         End If
                     Loop While Not isFinished
                 Catch e As Exception
@@ -858,10 +855,10 @@ Public Class PCKassaScaleService
                         If receivedByte = 2 Or receivedByte = 13 Then
                             readData = ""
                             If receivedByte = 13 Then
-                                isFinished = 1
+                                isFinished = True
                             End If
                         Else
-                            readData = Chr(Integer.Parse(receivedByte))
+                            readData = Chr(receivedByte)
                         End If
                         If My.Settings.LogginEnabled Then
                             LogInfo("ReadDatalogic: ReadyByte: " & readData, "ReadDatalogic")
