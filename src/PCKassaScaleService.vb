@@ -971,7 +971,7 @@ Public Class PCKassaScaleService
 
             SrcPos = 0
             While SrcPos < Src.Length
-                SrcAsc = (Asc(Src(SrcPos)) + Offset) Mod 255
+                SrcAsc = (Asc(Src(SrcPos)) + Offset) Mod Range
                 If KeyPos < Key.Length Then
                     KeyPos = KeyPos + 1
                 Else
